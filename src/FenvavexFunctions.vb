@@ -170,7 +170,7 @@ Module FenvavexFunctions
         Dim f As New ftdiOpen
 
 
-        Dim w22 As ThreadStart = New ThreadStart(AddressOf f.OpenFTDI)
+        Dim w22 As ThreadStart = Sub() f.OpenFTDI(defaultDescription)
 
         t = New System.Threading.Thread(w22)
         t.Start()

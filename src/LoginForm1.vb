@@ -22,7 +22,7 @@ Public Class LoginForm1
 
     Private Function Login() As Boolean
         Try
-            DSA_EVK.GetFileList("ftp://ftp.draroza.com/", UsernameTextBox.Text, PasswordTextBox.Text, UsernameTextBox.Text)
+            DSA_EVK.GetFileList(My.Settings.FtpServer, UsernameTextBox.Text, PasswordTextBox.Text, UsernameTextBox.Text)
         Catch ex As Exception
             MsgBox("Login Failed. Please check your username and password, then try again.", , "Login Error")
             Return False
