@@ -15,4 +15,4 @@ trap 'kill $!' EXIT
 out=src/bin/Debug/net48
 sed -i "s|<value>ftp://[^<]*</value>|<value>ftp://127.0.0.1:$port/</value>|" $out/DSAEVKSW.exe.config
 export FTD2XX_STUB_LOG=${FTD2XX_STUB_LOG:-/tmp/ftd2xx-board.log}
-MONO_IOMAP=all mono $out/DSAEVKSW.exe
+mono $out/DSAEVKSW.exe
