@@ -17,7 +17,7 @@ Public Class LoginTests
         Listener.Start()
         Dim Port As Integer = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
         Listener.Stop()
-        Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {Port} -u sample -P secret -d ""{Root}""") With {.UseShellExecute = False, .RedirectStandardError = True})
+        Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {Port} -u sample -P secret -d ""{Root}""") With {.UseShellExecute = False})
         For Attempt As Integer = 1 To 100
             Try
                 Using Client As New TcpClient("127.0.0.1", Port)
