@@ -77,7 +77,7 @@ Class PartVectorContainer
     ''' <summary>
     ''' Reads the file line by line. A "//#O" pin order line must come before any pattern, because
     ''' GetOutBuffer reads PIN_ORDER while each step is parsed. Any exception shows a message and
-    ''' stops reading.
+    ''' stops reading. Returns True once the whole file is read; the file is closed either way.
     ''' </summary>
     Public Function LoadTestVectorV3(FileName As String) As Boolean
         Dim strLine As String
@@ -86,9 +86,9 @@ Class PartVectorContainer
         Dim FirstChar As Integer
         Dim LastChar As Integer
 
-        Try
+        Dim IOFileStream As IO.TextReader = Nothing
 
-            Dim IOFileStream As IO.TextReader
+        Try
 
             IOFileStream = New IO.StreamReader(FileName)
 
@@ -195,10 +195,12 @@ Class PartVectorContainer
                 'END PROCESS PATTERNS
             Loop
 
-            IOFileStream.Close()
+            LoadTestVectorV3 = True
 
         Catch ex As Exception
             MsgBox("Unable to process Test Vector file. Possibly malformed or wrong file version.")
+        Finally
+            If IOFileStream IsNot Nothing Then IOFileStream.Close()
         End Try
 
     End Function

@@ -13,7 +13,7 @@ Public Class PartVectorContainerTests
     <Fact>
     Public Sub LoadsTheSamplePartFile()
         Dim Part As New PartVectorContainer
-        Part.LoadTestVectorV3(IO.Path.Combine("data", "DSA6BIT.vec"))
+        Assert.True(Part.LoadTestVectorV3(IO.Path.Combine("data", "DSA6BIT.vec")))
 
         Assert.Equal("3", Part.Version)
         Assert.Equal("SPI", Part.Protocol)
