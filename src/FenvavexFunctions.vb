@@ -117,15 +117,15 @@ Module FenvavexFunctions
     ''' Bit must be 0 to 7, because 2 ^ 8 = 256 overflows the Byte and throws.
     ''' </summary>
     Public Sub ClearBit(ByRef ByteT As Byte, ByVal Bit As Integer)
-        Dim bitwx As Byte
-        bitwx = 2 ^ Bit
-        ByteT = ByteT And (Not bitwx)
+        Dim Mask As Byte
+        Mask = 2 ^ Bit
+        ByteT = ByteT And (Not Mask)
     End Sub
 
     Public Sub SetBit(ByRef ByteT As Byte, ByVal Bit As Integer)
-        Dim bitwx As Byte
-        bitwx = 2 ^ Bit
-        ByteT = ByteT Or bitwx
+        Dim Mask As Byte
+        Mask = 2 ^ Bit
+        ByteT = ByteT Or Mask
     End Sub
 
     ''' <summary>
@@ -170,9 +170,9 @@ Module FenvavexFunctions
         Dim f As New ftdiOpen
 
 
-        Dim w22 As ThreadStart = Sub() f.OpenFTDI(defaultDescription)
+        Dim OpenOnWorker As ThreadStart = Sub() f.OpenFTDI(defaultDescription)
 
-        t = New System.Threading.Thread(w22)
+        t = New System.Threading.Thread(OpenOnWorker)
         t.Start()
         t.Join(NAK_TimeOutconst)
 
