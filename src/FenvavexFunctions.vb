@@ -32,11 +32,9 @@ Module FenvavexFunctions
     Public Sub SetLED(ByVal Level As Boolean)
 
         If Level = True Then
-            ' &H8 has the same value as PIN_CTS; False drives every line low.
-            Dim bit As Byte = &H8
-
-            FT_Out_Buffer(0) = bit
-            FT_Out_Buffer(1) = bit
+            ' False drives every line low.
+            FT_Out_Buffer(0) = PIN_CTS
+            FT_Out_Buffer(1) = PIN_CTS
         ElseIf Level = False Then
             FT_Out_Buffer(0) = 0
             FT_Out_Buffer(1) = 0
@@ -342,7 +340,7 @@ Module FenvavexFunctions
                     For j = 0 To MaxLoops
                         Try
                             FT_Status = FT_OpenByDescription(FT_Description, 2, FT_Handle)
-                            If FT_Status <> 0 Then
+                            If FT_Status <> FT_OK Then
                                 If j = MaxLoops - 1 Then
                                     Me.result = "Failure: Error opening USB interface by description. Error Code = " & FT_Status.ToString & vbCrLf  ' return sting error number
                                     Exit Sub
@@ -361,7 +359,7 @@ Module FenvavexFunctions
                     For j = 0 To MaxLoops
                         Try
                             FT_Status = FT_Purge(FT_Handle, &H3) '   BBPurge the Write and read buffers.
-                            If FT_Status <> 0 Then
+                            If FT_Status <> FT_OK Then
                                 If j = MaxLoops - 1 Then
                                     Me.result = "Failure: Error opening USB interface by description. Error Code = " & FT_Status.ToString & vbCrLf  ' return sting error number
                                     ' The handle is closed so a failed purge never leaves a device

@@ -274,32 +274,32 @@ Class PartVectorContainer
                 Select Case pin
                     Case "VIO"
                         PIN_NAMES.Add("PIN_TX", index)
-                        PIN_ORDER.Add(key, &H1)
+                        PIN_ORDER.Add(key, PIN_TX)
                     Case "SEN"
                         PIN_NAMES.Add("PIN_RX", index)
-                        PIN_ORDER.Add(key, &H2)
+                        PIN_ORDER.Add(key, PIN_RX)
                     Case "SCL"
                         PIN_NAMES.Add("PIN_RTS", index)
-                        PIN_ORDER.Add(key, &H4)
+                        PIN_ORDER.Add(key, PIN_RTS)
                     Case "CTS"
                         PIN_NAMES.Add("PIN_CTS", index)
-                        PIN_ORDER.Add(key, &H8)
+                        PIN_ORDER.Add(key, PIN_CTS)
                     Case "SEN2"
                         PIN_NAMES.Add("PIN_DTR", index)
-                        PIN_ORDER.Add(key, &H10)
+                        PIN_ORDER.Add(key, PIN_DTR)
                     Case "SEN3"
                         PIN_NAMES.Add("PIN_DSR", index)
-                        PIN_ORDER.Add(key, &H20)
+                        PIN_ORDER.Add(key, PIN_DSR)
                     Case "DCD"
                         PIN_NAMES.Add("PIN_DCD", index)
-                        PIN_ORDER.Add(key, &H40)
+                        PIN_ORDER.Add(key, PIN_DCD)
                     Case "SDA"
                         PIN_NAMES.Add("PIN_RI", index)
-                        PIN_ORDER.Add(key, &H80)
-                    ' Unrecognised pins get mask &H0, so a "1" in their column sets no bit.
+                        PIN_ORDER.Add(key, PIN_RI)
+                    ' Unrecognised pins get mask PIN_NONE, so a "1" in their column sets no bit.
                     Case Else
                         PIN_NAMES.Add(pin, index)
-                        PIN_ORDER.Add(key, &H0)
+                        PIN_ORDER.Add(key, PIN_NONE)
                 End Select
             Next pin
 
