@@ -55,7 +55,7 @@ Module FenvavexFunctions
             For i As Integer = 0 To Size - 1
                 FT_Out_Buffer(i) = BitStream(i)
             Next i
-            Dim isFT_OK As Integer = Write_Data_Bytes(Size)
+            Write_Data_Bytes(Size)
 
             Dim j As Integer
             Dim isOK As Integer
@@ -325,7 +325,7 @@ Module FenvavexFunctions
                             FoundPGA = True
                             Exit For
                         Else
-                            FoundPGA = 0
+                            FoundPGA = False
                         End If
 
 

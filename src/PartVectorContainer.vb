@@ -225,7 +225,6 @@ Class PartVectorContainer
         Dim FirstChar As Integer
         Dim i As Integer
         Dim keyName As String
-        Dim pinData As Byte
 
         FirstChar = InStr(HorizontalPattern, "*")
         LastChar = InStrRev(HorizontalPattern, "*")
@@ -238,8 +237,7 @@ Class PartVectorContainer
                 keyName = "COL" + (i - 1).ToString
                 ' Columns with no PIN_ORDER entry add no bit.
                 If PIN_ORDER.ContainsKey(keyName) Then
-                    pinData = PIN_ORDER.Item(keyName)
-                    GetOutBuffer = GetOutBuffer Or FenvavexFunctions.PIN_ORDER.Item(keyName)
+                    GetOutBuffer = GetOutBuffer Or PIN_ORDER.Item(keyName)
                 End If
             End If
         Next
